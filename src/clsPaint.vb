@@ -385,7 +385,8 @@ Public Class clsPaint
         Try
             ' Sets zoom level.
             iZoomValue = piZoomValue
-            i = bmImg
+            ' The shown picture holds the strokes drawn so far, so they are scaled with it.
+            i = pbImg.Image
             ' The size always comes from bmOri, so the zoom is absolute, not relative to the
             ' current view: at 150 an 800x600 original becomes 1200x900.
             bm = New Bitmap(i, Convert.ToInt32(bmOri.Width * piZoomValue) / 100, Convert.ToInt32(bmOri.Height * piZoomValue / 100))

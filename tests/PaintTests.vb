@@ -10,7 +10,7 @@ Public Class PaintTests
     Private Const Connection As String = "Server=localhost;Database=tcma;User ID=tcma;Password=tcma"
     Private ReadOnly sConfig As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\.TCMA\Config"
     Private ReadOnly sConfigRead As String = sConfig.Replace("\", "/")
-    Private ReadOnly sSaved As New Dictionary(Of String, Byte())
+    Private ReadOnly dicOldConfig As New Dictionary(Of String, Byte())
     Private ReadOnly sDir As String = Path.Combine(Path.GetTempPath(), "paint" & Guid.NewGuid().ToString("N"))
     Private ReadOnly sImgDir As String = sDir & "/data\Image"
     Private ReadOnly sPicture As String = sDir & "/pic.jpg"
@@ -33,7 +33,7 @@ Public Class PaintTests
     Public Sub New()
         Directory.CreateDirectory(sDir)
         For Each sName As String In {sConfig, sConfigRead}
-            If File.Exists(sName) AndAlso Not sSaved.ContainsKey(sName) Then sSaved(sName) = File.ReadAllBytes(sName)
+            If File.Exists(sName) Then dicOldConfig(sName) = File.ReadAllBytes(sName)
         Next
         Directory.CreateDirectory(Path.GetDirectoryName(sConfigRead))
         Dim sXml As String = "<Config><Setting><name>Type</name><value>0</value></Setting>" &
@@ -55,17 +55,13 @@ Public Class PaintTests
     Public Sub Dispose() Implements IDisposable.Dispose
         frm.Dispose()
         For Each sName As String In {sConfig, sConfigRead}
-            If sSaved.ContainsKey(sName) Then File.WriteAllBytes(sName, sSaved(sName)) Else File.Delete(sName)
+            If dicOldConfig.ContainsKey(sName) Then File.WriteAllBytes(sName, dicOldConfig(sName)) Else File.Delete(sName)
         Next
         Directory.Delete(sDir, True)
     End Sub
 
-    Private Function Pixel(ByVal x As Integer, ByVal y As Integer) As Color
-        Return CType(pb.Image, Bitmap).GetPixel(x, y)
-    End Function
-
     Private Function IsRed(ByVal x As Integer, ByVal y As Integer) As Boolean
-        Return Pixel(x, y).ToArgb = Color.Red.ToArgb
+        Return CType(pb.Image, Bitmap).GetPixel(x, y).ToArgb = Color.Red.ToArgb
     End Function
 
     Private Sub Db(ByVal sSQL As String, ByVal sConsultID As String, Optional ByVal sImgID As String = "")
@@ -77,7 +73,7 @@ Public Class PaintTests
         End Using
     End Sub
 
-    Private Sub LoadLine(ByVal iMode As Integer)
+    Private Sub LoadForDrawing(ByVal iMode As Integer)
         Assert.True(paint.loadImg(dt, pb, sPicture, "C1", ""))
         paint.setDrawMode(iMode)
         paint.LineWidth = 3
@@ -95,17 +91,17 @@ Public Class PaintTests
     <Fact>
     Public Sub LoadImg_MissingFileShowsMessageAndPathWithoutDotIsLogged()
         Dim sLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Error.log")
-        Dim iShown As Integer = 0
+        Dim sShown As String = ""
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                   If f IsNot frm Then iShown += 1 : f.Close()
+                                   If f IsNot frm Then sShown &= f.Text : f.Close()
                                Next
                            End Sub
         t.Start()
         Assert.False(paint.loadImg(dt, pb, sDir & "/none.jpg", "C1", ""))
         t.Dispose()
-        Assert.Equal(1, iShown)
+        Assert.Equal("Error", sShown)
         File.Delete(sLog)
         Assert.False(paint.loadImg(dt, pb, sDir & "/nodot", "C1", ""))
         Assert.Contains("ArgumentOutOfRangeException", File.ReadAllText(sLog))
@@ -136,12 +132,82 @@ Public Class PaintTests
     <InlineData(4, 60, True)>
     <InlineData(0, 20, False)>
     Public Sub Draw_EachToolDrawsItsShapeInColourAndWidth(ByVal iMode As Integer, ByVal y2 As Integer, ByVal bRed As Boolean)
-        LoadLine(iMode)
+        LoadForDrawing(iMode)
         ' A drag from (20,20) to (80,y2) passes (50,20): on the line, the rectangle's top edge
         ' and the circle's top; (50,40) lies below the line and inside the shapes.
         pb.Drag(20, 20, 80, y2)
         Assert.Equal(bRed, IsRed(50, 20))
         Assert.Equal(bRed, IsRed(50, 21))
         Assert.False(IsRed(50, 40))
+    End Sub
+
+    <Fact>
+    Public Sub Undo_TakesOnlyTheLastStrokeAndStrokesSurviveAZoom()
+        LoadForDrawing(2)
+        pb.Drag(20, 20, 80, 20)
+        pb.Drag(20, 60, 80, 60)
+        paint.undo()
+        Assert.True(IsRed(50, 20))
+        Assert.False(IsRed(50, 60))
+        pb.Drag(20, 60, 80, 60)
+        paint.zoomImg(100)
+        Assert.True(IsRed(50, 20))
+        Assert.True(IsRed(50, 60))
+    End Sub
+
+    <Theory>
+    <InlineData("", "", "C1-I01")>
+    <InlineData("", "C1-I07", "C1-I08")>
+    <InlineData("C1-I05", "C1-I03", "C1-I06")>
+    <InlineData("C1-I02", "C1-I09", "C1-I10")>
+    Public Sub SaveImg_NewIDFromDatabaseAndTable(ByVal sDbID As String, ByVal sTableID As String, ByVal sExpected As String)
+        Db("DELETE FROM image_data WHERE consult_id = @consult", "C1")
+        If sDbID <> "" Then Db("INSERT INTO image_data (consult_id, img_id) VALUES (@consult, @img)", "C1", sDbID)
+        If sTableID <> "" Then dt.Rows.Add(sTableID, "old", "old.jpg", "")
+        LoadForDrawing(2)
+        pb.Drag(20, 20, 80, 20)
+        Assert.True(paint.saveImg("new"))
+        Dim sSaved As String = sImgDir & "\C1\" & sExpected & "(EDIT).jpg"
+        Assert.Equal({sExpected, "new", sSaved}, dt.Rows(dt.Rows.Count - 1).ItemArray.Take(3).Cast(Of String))
+        Using bm As New Bitmap(sSaved)
+            Assert.True(bm.GetPixel(50, 20).R > 200 AndAlso bm.GetPixel(50, 20).G < 80)
+        End Using
+        paint.Dispose()
+        Assert.False(File.Exists(sDir & "/pic(EDIT).jpg"))
+    End Sub
+
+    <Theory>
+    <InlineData("C2-I01", True)>
+    <InlineData("C2-TEMP01", False)>
+    Public Sub SaveImg_OverAnIDKeepsABackupUnlessTemp(ByVal sImgID As String, ByVal bBackup As Boolean)
+        Dim sFolder As String = sImgDir & "\C2\"
+        Directory.CreateDirectory(sImgDir & "\C2")
+        File.Copy(sPicture, sFolder & sImgID & ".jpg")
+        dt.Rows.Add(sImgID, "old", sFolder & sImgID & ".jpg", "earlier.jpg")
+        dt.Rows.Add("C2-I09", "other", "other.jpg", "")
+        Assert.True(paint.loadImg(dt, pb, sFolder & sImgID & ".jpg", "C2", sImgID, True))
+        paint.setDrawMode(2)
+        pb.Drag(20, 20, 80, 20)
+        Assert.True(paint.saveImg("new"))
+        Dim row As DataRow = dt.Rows(1)
+        Assert.Equal({sImgID, "new", sFolder & sImgID & "(EDIT).jpg"}, row.ItemArray.Take(3).Cast(Of String))
+        Assert.Equal(2, dt.Rows.Count)
+        Assert.Equal(Not bBackup, File.Exists(sFolder & sImgID & ".jpg"))
+        If bBackup Then
+            Assert.Matches("\(\d{4}-\d\d-\d\d-\d\d-\d\d-\d\d\)\.jpg$", row("img_ori_path"))
+            Assert.True(File.Exists(row("img_ori_path")))
+        Else
+            Assert.Equal("earlier.jpg", row("img_ori_path"))
+        End If
+        paint.Dispose()
+        Assert.True(File.Exists(sFolder & sImgID & "(EDIT).jpg"))
+    End Sub
+
+    <Fact>
+    Public Sub Dispose_DeletesTheUnsavedWorkingCopy()
+        Assert.True(paint.loadImg(dt, pb, sPicture, "C1", "C1-I01", True))
+        paint.Dispose()
+        Assert.False(File.Exists(sDir & "/pic(EDIT).jpg"))
+        Assert.True(File.Exists(sPicture))
     End Sub
 End Class
