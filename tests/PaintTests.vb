@@ -14,6 +14,7 @@ Public Class PaintTests
     Private ReadOnly sDir As String = Path.Combine(Path.GetTempPath(), "paint" & Guid.NewGuid().ToString("N"))
     Private ReadOnly sImgDir As String = sDir & "/data\Image"
     Private ReadOnly sPicture As String = sDir & "/pic.jpg"
+    Private ReadOnly sLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Error.log")
     Private ReadOnly frm As New Form With {.Width = 900, .Height = 650}
     Private ReadOnly pb As New DragBox With {.Width = 859, .Height = 588}
     Private ReadOnly dt As New DataTable
@@ -90,7 +91,6 @@ Public Class PaintTests
 
     <Fact>
     Public Sub LoadImg_MissingFileShowsMessageAndPathWithoutDotIsLogged()
-        Dim sLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Error.log")
         Dim sShown As String = ""
         Dim t As New Timer With {.Interval = 300}
         AddHandler t.Tick, Sub()
@@ -109,7 +109,6 @@ Public Class PaintTests
 
     <Fact>
     Public Sub CalRatio_FitsThePictureAndLogsWithoutOne()
-        Dim sLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Error.log")
         File.Delete(sLog)
         Assert.Equal(100, paint.CalRatio())
         Assert.Contains("NullReferenceException", File.ReadAllText(sLog))
