@@ -228,6 +228,7 @@ Public Class clsPaint
         Dim sOriFileName As String = ""
         Dim sNewImgID As String = ""
         Dim sFolder As String = ""
+        Dim bm As Bitmap = Nothing
         Try
             If Not Directory.Exists(sImgDir) Then
                 '沒有Image的資料夾就新增
@@ -263,9 +264,13 @@ Public Class clsPaint
                     End If
                     '沒有編號的情況=編號+.jpg                        
                     If arrDrawAction.Count > 0 Then
-                        pbImg.Image.Save(sFolder & "\" & sNewImgID & "(EDIT).jpg")
+                        ' The strokes are on the picture at the current zoom, so a copy at the
+                        ' original size is saved.
+                        bm = New Bitmap(pbImg.Image, bmOri.Size)
+                        bm.Save(sFolder & "\" & sNewImgID & "(EDIT).jpg", Imaging.ImageFormat.Jpeg)
+                        bm.Dispose()
                     Else
-                        bmImg.Save(sFolder & "\" & sNewImgID & "(EDIT).jpg")
+                        bmImg.Save(sFolder & "\" & sNewImgID & "(EDIT).jpg", Imaging.ImageFormat.Jpeg)
                     End If
                     ' The bitmaps and graphics are released here, so this instance cannot draw
                     ' again until loadImg runs.
@@ -294,9 +299,11 @@ Public Class clsPaint
                     If arrDrawAction.Count > 0 Then
                         ' The result goes to "(NEW)" first, so the previous "(EDIT)" file
                         ' stays on disk until the new image has been written.
-                        pbImg.Image.Save(sFolder & "\" & sImgID & "(NEW).jpg")
+                        bm = New Bitmap(pbImg.Image, bmOri.Size)
+                        bm.Save(sFolder & "\" & sImgID & "(NEW).jpg", Imaging.ImageFormat.Jpeg)
+                        bm.Dispose()
                     Else
-                        bmImg.Save(sFolder & "\" & sImgID & "(NEW).jpg")
+                        bmImg.Save(sFolder & "\" & sImgID & "(NEW).jpg", Imaging.ImageFormat.Jpeg)
                     End If
                     g.Dispose()
                     bmImg.Dispose()
@@ -392,11 +399,16 @@ Public Class clsPaint
             bm = New Bitmap(i, Convert.ToInt32(bmOri.Width * piZoomValue) / 100, Convert.ToInt32(bmOri.Height * piZoomValue / 100))
             g = Graphics.FromImage(bm)
             g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
+            g.Dispose()
             pbImg.Image = Nothing
             pbImg.Image = bm
+            ' The picture shown before is released, except bmImg, which undo shows while it
+            ' replays.
+            If i IsNot bmImg Then i.Dispose()
 
             ' Later strokes must land on the bitmap now displayed, so the class-level graphics
             ' is pointed at it.
+            Me.g.Dispose()
             Me.g = Graphics.FromImage(bm)
         Catch ex As Exception
             EL.errLog(ex, "")
@@ -448,6 +460,7 @@ Public Class clsPaint
                 ' Undo drops the last action and replays the rest onto a fresh copy of the
                 ' original. Each stroke is first rescaled to its recorded zoom, because its
                 ' points are in the pixels of the bitmap shown at that zoom.
+                bmImg.Dispose()
                 bmImg = bmOri.Clone
                 g = Graphics.FromImage(bmImg)
                 ' Hiding the picture box during replay keeps the intermediate redraws off the
@@ -517,24 +530,27 @@ Public Class clsPaint
                 pb.Invalidate()
                 pb.Refresh()
                 pen = New Pen(cDrawColor, iLineWidth)
+                Dim gr As Graphics = pb.CreateGraphics
                 Select Case iDrawMode
                     Case 1
                         '鉛筆
                         path.AddLine(e.X, e.Y, e.X, e.Y)
-                        pb.CreateGraphics.DrawPath(pen, path)
+                        gr.DrawPath(pen, path)
                     Case 2
                         '直線
-                        pb.CreateGraphics.DrawLine(pen, ptMouseDown, New Point(e.X, e.Y))
+                        gr.DrawLine(pen, ptMouseDown, New Point(e.X, e.Y))
                     Case 3
                         '長方形
                         re = New Rectangle(ptMouseDown.X, ptMouseDown.Y, Math.Abs(e.X - ptMouseDown.X), Math.Abs(e.Y - ptMouseDown.Y))
-                        pb.CreateGraphics.DrawRectangle(pen, re)
+                        gr.DrawRectangle(pen, re)
                     Case 4
                         '圓形
                         iRadius = Math.Abs(e.X - ptMouseDown.X) / 2
                         re = New Rectangle(ptMouseDown.X, ptMouseDown.Y, 2 * iRadius, 2 * iRadius)
-                        pb.CreateGraphics.DrawEllipse(pen, re)
+                        gr.DrawEllipse(pen, re)
                 End Select
+                gr.Dispose()
+                pen.Dispose()
                 pb = Nothing
             End If
         Catch ex As Exception
@@ -589,6 +605,7 @@ Public Class clsPaint
                         g.DrawEllipse(pen, re)
                 End Select
                 pb.Refresh()
+                pen.Dispose()
                 pb = Nothing
             End If
         Catch ex As Exception

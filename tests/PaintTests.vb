@@ -186,10 +186,14 @@ Public Class PaintTests
         dt.Rows.Add("C2-I09", "other", "other.jpg", "")
         Assert.True(paint.loadImg(dt, pb, sFolder & sImgID & ".jpg", "C2", sImgID, True))
         paint.setDrawMode(2)
+        paint.zoomImg(50)
         pb.Drag(20, 20, 80, 20)
         Assert.True(paint.saveImg("new"))
         Dim row As DataRow = dt.Rows(1)
         Assert.Equal({sImgID, "new", sFolder & sImgID & "(EDIT).jpg"}, row.ItemArray.Take(3).Cast(Of String))
+        Using bm As New Bitmap(sFolder & sImgID & "(EDIT).jpg")
+            Assert.Equal(New Size(1000, 500), bm.Size)
+        End Using
         Assert.Equal(2, dt.Rows.Count)
         Assert.Equal(Not bBackup, File.Exists(sFolder & sImgID & ".jpg"))
         If bBackup Then
