@@ -31,7 +31,7 @@ Public Class clsPaint
     Private arrDrawAction As New ArrayList
     Private dtImgData As DataTable = New DataTable '圖檔資料
     Private msLang As String = "tc" '語系
-    Private miGuard As String = CStr(0) 'Guard 設定
+    Private miGuard As String = "0" 'Guard 設定
     ''' <summary>
     ''' One entry per finished stroke, with everything needed to redraw it during undo.
     ''' </summary>
@@ -184,8 +184,8 @@ Public Class clsPaint
             Dim ratio As Double = 0
             ' The fit box is fixed and is not read from the picture box. Example: a 1000x500
             ' image gives min(0.859, 1.176) = 0.859, so the zoom is 86.
-            Dim iWidth As Object = 859
-            Dim iHeight As Object = 588
+            Dim iWidth As Integer = 859
+            Dim iHeight As Integer = 588
             If iWidth / bmImg.Width < iHeight / bmImg.Height Then
                 ratio = iWidth / bmImg.Width
             Else
@@ -396,7 +396,7 @@ Public Class clsPaint
             i = pbImg.Image
             ' The size always comes from bmOri, so the zoom is absolute, not relative to the
             ' current view: at 150 an 800x600 original becomes 1200x900.
-            bm = New Bitmap(i, Convert.ToInt32(bmOri.Width * piZoomValue) / 100, Convert.ToInt32(bmOri.Height * piZoomValue / 100))
+            bm = New Bitmap(i, bmOri.Width * piZoomValue / 100, bmOri.Height * piZoomValue / 100)
             g = Graphics.FromImage(bm)
             g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
             g.Dispose()
@@ -663,10 +663,10 @@ Public Class clsPaint
                         ' Type 0 uses the parent folder of Source ("D:\Data\x" gives
                         ' "D:\Data"), and type 1 makes Source a UNC path ("srv\share" gives
                         ' "\\srv\share").
-                        Case CStr(0)
+                        Case "0"
                             sSource = sSource.Substring(0, sSource.LastIndexOf("\"))
                             Return sSource
-                        Case CStr(1)
+                        Case "1"
                             Return "\\" & sSource
                         Case Else
                             Return ""
