@@ -46,8 +46,8 @@ Public Class clsPaint
         Dim path As System.Drawing.Drawing2D.GraphicsPath
     End Structure
 
-    Public Sub New(ByVal msLang As String, ByVal piGuard As Integer)
-        Me.msLang = msLang
+    Public Sub New(ByVal psLang As String, ByVal piGuard As Integer)
+        Me.msLang = psLang
         Me.miGuard = piGuard
     End Sub
 
