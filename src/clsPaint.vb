@@ -452,8 +452,6 @@ Public Class clsPaint
         Dim iRadius As Integer = 0
         Dim cDrawColor As New Color
         Dim iLineWidth As Integer = 1
-        Dim ptMouseDown As New Point
-        Dim ptMouseUp As New Point
         Dim iZoomValue As Integer = Me.iZoomValue
         Try
             If arrDrawAction.Count > 0 Then
